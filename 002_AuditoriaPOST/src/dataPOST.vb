@@ -13,6 +13,7 @@ Module dataPOST
     <STAThread>
     Sub Main()
         RunningSystem = "Auditoria"
+        ReadIniFile(mPathINIFile, False)
         POSTData()
     End Sub
 

@@ -65,12 +65,12 @@ Public Class FrmMain
 
             Dim taskName As String = strNombreTarea
             Dim runningFolder As TaskFolder = ts.GetFolder("\")
+            MiResp = "Datos de tarea programada: ( No se encuentra tarea programada )"
             For Each oTask As Microsoft.Win32.TaskScheduler.Task In runningFolder.Tasks
                 If oTask.Name.ToString() = taskName Then
                     MiResp = "Datos de tarea programada: ( " & oTask.Definition.Triggers(0).ToString & " )"
                     Exit For
                 End If
-                MiResp = "Datos de tarea programada: ( No se encuentra tarea programada )"
             Next
 
         Catch ex As Exception
