@@ -56,6 +56,22 @@ Public Class SwaggerConsumesAttribute
     End Property
 End Class
 
+<AttributeUsage(AttributeTargets.Method)>
+Public Class SwaggerProducesAttribute
+    Inherits Attribute
+
+    Private _ContentTypes As IEnumerable(Of String)
+    Public Sub New(ParamArray contentTypes As String())
+        _ContentTypes = contentTypes
+    End Sub
+
+    Public ReadOnly Property ContentTypes As IEnumerable(Of String)
+        Get
+            Return _ContentTypes
+        End Get
+    End Property
+End Class
+
 Public Class ShowInSwaggerAttribute
     Inherits Attribute
 End Class

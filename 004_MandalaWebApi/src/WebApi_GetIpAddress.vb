@@ -38,7 +38,7 @@ Module WebApi_GetIpAddress
             If ipAddress Is Nothing Then Return Nothing
 
             Dim addr As IPAddress = Nothing
-            IPAddress.TryParse(ipAddress, addr)
+            Net.IPAddress.TryParse(ipAddress, addr)
 
             If addr.AddressFamily = Sockets.AddressFamily.InterNetworkV6 Then
                 addr = Dns.GetHostEntry(addr).AddressList.First(Function(x) x.AddressFamily = Sockets.AddressFamily.InterNetwork)
@@ -109,6 +109,7 @@ Namespace Security
         End Sub
 
         Public Overrides Sub OnAuthorization(actionContext As HttpActionContext)
+            mStrTokenUserName = TryCast(actionContext.RequestContext.Principal?.Identity, ClaimsIdentity)?.FindFirst("user")?.Value
             If (Not IsAuthorized(actionContext)) Then
                 HandleUnauthorizedRequest(actionContext)
 

@@ -23,6 +23,7 @@ Namespace Controllers
     <Swagger.Net.Annotations.SwaggerResponse(HttpStatusCode.BadRequest, "Error en solicitud.")>
     <Swagger.Net.Annotations.SwaggerResponse(HttpStatusCode.InternalServerError, "Error interno de aplicacion.")>
     <MandalaWebApi.Security.MyAuthorizeAttribute()>
+    <ShowInSwagger()>
     <RoutePrefix("v1")>
     Public Class OperacionController
         Inherits System.Web.Http.ApiController
@@ -53,7 +54,7 @@ Namespace Controllers
 
 
             Dim oReturn As HttpResponseMessage
-            Dim mUser As String = mUserValidation.user
+            Dim mUser As String = mUserValidation.user.user
             Await foo()
             Dim mStrResp As String = JsonConvert.SerializeObject(New With {.Message = "Ok"})
 
@@ -91,7 +92,7 @@ Namespace Controllers
 
 
             Dim oReturn As HttpResponseMessage
-            Dim mUser As String = mUserValidation.user
+            Dim mUser As String = mUserValidation.user.user
             Await foo()
             Dim mStrResp As String = JsonConvert.SerializeObject(New With {.Message = "Ok"})
 
