@@ -16,10 +16,11 @@ Module WebApiHost
         Using WebApp.Start(url, Sub(app)
                                     app.SetDataProtectionProvider(New MachineKeyProtectionProvider)
                                     ' Like IIS, an anonymous request gets an unauthenticated user.
-                                    AppBuilderUseExtensions.Use(app, Function(ctx As IOwinContext, siguiente As Func(Of Task))
-                                                                                If ctx.Request.User Is Nothing Then ctx.Request.User = New GenericPrincipal(New GenericIdentity(""), Nothing)
-                                                                                Return siguiente()
-                                                                            End Function)
+                                    AppBuilderUseExtensions.Use(app,
+                                        Function(ctx As IOwinContext, siguiente As Func(Of Task))
+                                            If ctx.Request.User Is Nothing Then ctx.Request.User = New GenericPrincipal(New GenericIdentity(""), Nothing)
+                                            Return siguiente()
+                                        End Function)
                                     Call New MandalaWebApi.Startup().Configuration(app)
                                 End Sub)
             Console.WriteLine("MandalaWebApi en " & url)

@@ -71,7 +71,10 @@ Public Module WebApi_Vars
     End Function
 
     Public Function ValidateUserPassword(ByVal vUser As Security.ValidateUserClass) As Boolean
-        Dim hash As String = String.Concat(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(vUser.password)).Select(Function(b) b.ToString("x2")))
+        Dim hash As String
+        Using sha = SHA256.Create()
+            hash = String.Concat(sha.ComputeHash(Encoding.UTF8.GetBytes(vUser.password)).Select(Function(b) b.ToString("x2")))
+        End Using
         Using cn = AbrirBase(), cmd As New SqliteCommand("SELECT COUNT(*) FROM users WHERE user = @user AND password = @password", cn)
             cmd.Parameters.AddWithValue("@user", vUser.user)
             cmd.Parameters.AddWithValue("@password", hash)
