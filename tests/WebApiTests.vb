@@ -141,6 +141,9 @@ Public Class WebApiTests
             doc = JObject.Parse(Texto(api.Pedir("swagger/docs/v1", encabezados:={"X-Forwarded-Host", "api.ejemplo.com, interno", "X-Forwarded-Proto", "https", "X-Forwarded-Port", "443"})))
             Assert.Equal("api.ejemplo.com", CStr(doc("host")))
             Assert.Equal("https", CStr(doc("schemes")(0)))
+
+            doc = JObject.Parse(Texto(api.Pedir("swagger/docs/v1", encabezados:={"X-Forwarded-Host", "api.ejemplo.com", "X-Forwarded-Proto", "https", "X-Forwarded-Port", "8443"})))
+            Assert.Equal("api.ejemplo.com:8443", CStr(doc("host")))
         End Using
     End Sub
 

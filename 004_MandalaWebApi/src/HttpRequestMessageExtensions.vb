@@ -48,7 +48,8 @@ Public Module HttpRequestMessageExtensions
          ("https".Equals(scheme, StringComparison.InvariantCultureIgnoreCase) AndAlso port = 443) Then
             Return scheme & "://" & hostHeader & mStrBasePath
         Else
-            Return scheme & "://" & hostHeader & mStrBasePath
+            ' A port sent apart by the proxy is added to a host that carries none.
+            Return scheme & "://" & hostHeader & If(req.Headers.Contains("X-Forwarded-Port") AndAlso Not hostHeader.Contains(":"), ":" & port, "") & mStrBasePath
         End If
 
     End Function
