@@ -18,7 +18,7 @@ Public Class ShowInSwaggerAttributeFilter
         swaggerDoc.paths.Clear()
         For Each apiDescription As ApiDescription In filteredApis
             Dim path As String = "/" & apiDescription.RelativePathSansQueryString()
-            If paths.Any(Function(p) p.Key = path) Then
+            If paths.Any(Function(p) p.Key = path) AndAlso Not swaggerDoc.paths.ContainsKey(path) Then
                 Dim itemToRemove = paths.FirstOrDefault(Function(p) p.Key = path)
                 swaggerDoc.paths.Add(itemToRemove)
             End If
