@@ -199,13 +199,12 @@ Public Class FrmMain
                 ServicePointManager.Expect100Continue = True
                 ServicePointManager.DefaultConnectionLimit = 9999
 
-                '// El cert no esta instalado en el sistema y hay errores de conianza
-                '// ACEPTAR CUALQUIER CERTIFICADO DIGITAL
+                '// Solo se acepta un certificado sin errores de confianza
                 ServicePointManager.ServerCertificateValidationCallback =
                     Function(se As Object,
                              cert As System.Security.Cryptography.X509Certificates.X509Certificate,
                              chain As System.Security.Cryptography.X509Certificates.X509Chain,
-                             sslerror As System.Net.Security.SslPolicyErrors) True
+                             sslerror As System.Net.Security.SslPolicyErrors) sslerror = System.Net.Security.SslPolicyErrors.None
 
                 Dim server = New HttpClient
                 server.DefaultRequestHeaders.Accept.Clear()
