@@ -229,6 +229,9 @@ Public Class FrmMain
                     WriteActivityLog(strResp, 2, Nothing)
                 End If
 
+                response.Dispose()
+                server.Dispose()
+
             Catch ex As Exception
                 strResp = "Error: " & ex.Message
                 WriteActivityLog(strResp, 2, ex)
