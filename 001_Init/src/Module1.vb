@@ -34,7 +34,8 @@ Module Module1
             MyShortcut.Save()
         Catch ex As Exception
 
-            ' Any failure returns False instead of throwing.
+            ' Any failure is logged and returns False instead of throwing.
+            WriteActivityLog(MethodBase.GetCurrentMethod().Name.ToString(), 2, ex)
             Return False
 
         End Try
