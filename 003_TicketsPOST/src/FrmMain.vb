@@ -17,7 +17,7 @@ Public Class FrmMain
     Private strNombreTarea As String = "TicketsPOST"
     Dim taskStartTime As DateTime
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         RunningSystem = "Tickets"
 
