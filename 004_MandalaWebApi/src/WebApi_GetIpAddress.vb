@@ -122,7 +122,7 @@ Namespace Security
                         headerValue = headers.GetValues("Authorization").FirstOrDefault().ToString()
                     End If
                     If headerValue.StartsWith("Bearer ") Then headerValue = headerValue.Replace("Bearer ", "")
-                    If mStrAuthorizationOverride Then headerValue = "DEBUG MODE"
+                    If mBolAuthorizationOverride Then headerValue = "DEBUG MODE"
                     AddCardexTokens(actionContext.Request.RequestUri.PathAndQuery, methodvalue, HttpStatusCode.Accepted, HttpStatusCode.Accepted.ToString, GetIpAddress.Trim, headerValue, 3)
                     WriteAuthActivityLog(GetIpAddress() & " -- " & mStrTokenUserName & " -- " & CStr(.RequestUri.PathAndQuery) & " -- " & HttpStatusCode.Accepted & " -- " & HttpStatusCode.Accepted.ToString, 1, Nothing)
 
@@ -136,9 +136,9 @@ Namespace Security
         Inherits AuthorizeAttribute
 
         Protected Overrides Function IsAuthorized(actioncontext As System.Web.Http.Controllers.HttpActionContext) As Boolean
-            mStrAuthorizationOverride = False
+            mBolAuthorizationOverride = False
             If GetDebugVar() Then
-                mStrAuthorizationOverride = True
+                mBolAuthorizationOverride = True
                 Return True
             End If
             Return MyBase.IsAuthorized(actioncontext)

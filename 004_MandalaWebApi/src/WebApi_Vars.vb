@@ -12,7 +12,7 @@ Public Module WebApi_Vars
     Public mBolDebugLog As Boolean = LeerBool("DebugLog")
     Public mBolAuthUsers As Boolean = LeerBool("AuthUsers")
     Public mStrBasePath As String = If(ConfigurationManager.AppSettings("BasePath"), String.Empty)
-    Public mStrAuthorizationOverride As Boolean = False
+    Public mBolAuthorizationOverride As Boolean = False
     Public mIpaddr As String = String.Empty
     Public mStrTokenUserName As String = String.Empty
 
