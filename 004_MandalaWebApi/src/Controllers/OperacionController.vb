@@ -36,9 +36,8 @@ Namespace Controllers
             ' Timing starts before user validation, so the logged time includes it.
             Dim mClock As New Stopwatch()
             mClock.Start()
-            ' Holds the response size in bytes for the log, not a status code. It stays -1 if
-            ' counting fails.
-            Dim mintStatusCode As Integer = -1
+            ' Stays -1 if counting fails.
+            Dim mintResponseBytes As Integer = -1
             Dim mStrClientIP As String = WebApi_GetIpAddress.GetIpAddress()
             ' A new GUID per request ties this log line to the ValidateUser call for the same
             ' request.
@@ -63,14 +62,14 @@ Namespace Controllers
             Try
                 ' The ASCII count matches the UTF-8 length only while the body is pure ASCII. Any
                 ' other character counts as one byte.
-                mintStatusCode = Encoding.ASCII.GetByteCount(mStrResp)
+                mintResponseBytes = Encoding.ASCII.GetByteCount(mStrResp)
             Catch ex As Exception
 
             End Try
             mClock.Stop()
             ' For example, 37 ms and a 16-byte body log as "00000037 ms" and "        16 bytes".
             ' The fixed widths keep log columns aligned.
-            WriteLog("SessionID: " & mStrSessionID & " -- " & mStrClientIP & " -- " & "REQUEST " & mStrHttpVerb & " " & mStrMethodName & " " & CInt(oReturn.StatusCode) & " Time Elapsed: " + mClock.ElapsedMilliseconds.ToString.PadLeft(8, "0"c) + " ms size: " & mintStatusCode.ToString("N0").PadLeft(10, " "c) & " bytes.", 1, Nothing)
+            WriteLog("SessionID: " & mStrSessionID & " -- " & mStrClientIP & " -- " & "REQUEST " & mStrHttpVerb & " " & mStrMethodName & " " & CInt(oReturn.StatusCode) & " Time Elapsed: " + mClock.ElapsedMilliseconds.ToString.PadLeft(8, "0"c) + " ms size: " & mintResponseBytes.ToString("N0").PadLeft(10, " "c) & " bytes.", 1, Nothing)
             Return Me.ResponseMessage(oReturn)
         End Function
 
@@ -80,7 +79,7 @@ Namespace Controllers
         Public Async Function GetUsers() As Task(Of IHttpActionResult)
             Dim mClock As New Stopwatch()
             mClock.Start()
-            Dim mintStatusCode As Integer = -1
+            Dim mintResponseBytes As Integer = -1
             Dim mStrClientIP As String = WebApi_GetIpAddress.GetIpAddress()
             Dim mStrSessionID As String = Guid.NewGuid.ToString
             Dim mStrMethodName As String = Me.ActionContext.Request.RequestUri.PathAndQuery
@@ -99,12 +98,12 @@ Namespace Controllers
             oReturn = Request.CreateResponse(HttpStatusCode.OK)
             oReturn.Content = New StringContent(mStrResp, Encoding.UTF8, "application/json")
             Try
-                mintStatusCode = Encoding.ASCII.GetByteCount(mStrResp)
+                mintResponseBytes = Encoding.ASCII.GetByteCount(mStrResp)
             Catch ex As Exception
 
             End Try
             mClock.Stop()
-            WriteLog("SessionID: " & mStrSessionID & " -- " & mStrClientIP & " -- " & "REQUEST " & mStrHttpVerb & " " & mStrMethodName & " " & CInt(oReturn.StatusCode) & " Time Elapsed: " + mClock.ElapsedMilliseconds.ToString.PadLeft(8, "0"c) + " ms size: " & mintStatusCode.ToString("N0").PadLeft(10, " "c) & " bytes.", 1, Nothing)
+            WriteLog("SessionID: " & mStrSessionID & " -- " & mStrClientIP & " -- " & "REQUEST " & mStrHttpVerb & " " & mStrMethodName & " " & CInt(oReturn.StatusCode) & " Time Elapsed: " + mClock.ElapsedMilliseconds.ToString.PadLeft(8, "0"c) + " ms size: " & mintResponseBytes.ToString("N0").PadLeft(10, " "c) & " bytes.", 1, Nothing)
             Return Me.ResponseMessage(oReturn)
         End Function
 
