@@ -100,7 +100,7 @@ Public Module WebApi_Vars
         End Try
     End Sub
 
-    Public Function foo() As Task
+    Public Function CompletedTask() As Task
         Return Task.FromResult(0)
     End Function
 

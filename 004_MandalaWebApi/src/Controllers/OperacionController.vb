@@ -54,7 +54,7 @@ Namespace Controllers
 
             Dim oReturn As HttpResponseMessage
             Dim mUser As String = mUserValidation.user.user
-            Await foo()
+            Await CompletedTask()
             Dim mStrResp As String = JsonConvert.SerializeObject(New With {.Message = "Ok"})
 
             oReturn = Request.CreateResponse(HttpStatusCode.OK)
@@ -92,7 +92,7 @@ Namespace Controllers
 
             Dim oReturn As HttpResponseMessage
             Dim mUser As String = mUserValidation.user.user
-            Await foo()
+            Await CompletedTask()
             Dim mStrResp As String = JsonConvert.SerializeObject(New With {.Message = "Ok"})
 
             oReturn = Request.CreateResponse(HttpStatusCode.OK)
