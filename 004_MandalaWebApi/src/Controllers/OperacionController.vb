@@ -53,7 +53,6 @@ Namespace Controllers
 
 
             Dim oReturn As HttpResponseMessage
-            Dim mUser As String = mUserValidation.user.user
             Await CompletedTask()
             Dim mStrResp As String = JsonConvert.SerializeObject(New With {.Message = "Ok"})
 
@@ -91,7 +90,6 @@ Namespace Controllers
 
 
             Dim oReturn As HttpResponseMessage
-            Dim mUser As String = mUserValidation.user.user
             Await CompletedTask()
             Dim mStrResp As String = JsonConvert.SerializeObject(New With {.Message = "Ok"})
 
