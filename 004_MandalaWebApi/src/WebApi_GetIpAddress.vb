@@ -27,7 +27,7 @@ Module WebApi_GetIpAddress
             Dim remoteAddr As String = HttpContext.Current.Request.ServerVariables("REMOTE_ADDR")
             Dim ipAddress As String = HttpContext.Current.Request.UserHostAddress
             Dim hostAddress As String = If(forward, "")
-            If mBolDebugLog Then WriteLog("IP ADDR: " + ipAddress.ToString.PadLeft(15) + " -- REMOTE_ADDR: " + remoteAddr.ToString.PadLeft(15) + " -- HTTP_X_FORWARDED_FOR: " + hostAddress.ToString.PadLeft(15) + ".", 0, Nothing)
+            If mBolDebugLog Then WriteLog("IP ADDR: " + ipAddress.PadLeft(15) + " -- REMOTE_ADDR: " + remoteAddr.PadLeft(15) + " -- HTTP_X_FORWARDED_FOR: " + hostAddress.PadLeft(15) + ".", 0, Nothing)
 
             If IsNothing(forward) Then
                 ipAddress = HttpContext.Current.Request.UserHostAddress
@@ -64,7 +64,7 @@ Namespace Security
         Inherits System.Web.Http.AuthorizeAttribute
 
         Protected Overrides Sub HandleUnauthorizedRequest(actionContext As System.Web.Http.Controllers.HttpActionContext)
-            If ((Not OwinHttpRequestMessageExtensions.GetOwinContext(actionContext.Request).Request.User.Identity.IsAuthenticated)) Then
+            If Not actionContext.Request.GetOwinContext().Request.User.Identity.IsAuthenticated Then
 
                 MyBase.HandleUnauthorizedRequest(actionContext)
                 Dim headerValue As String = String.Empty
@@ -72,7 +72,7 @@ Namespace Security
                     Dim headers As HttpRequestHeaders = .Headers
                     Dim methodvalue = .Method.ToString
                     If headers.Contains("Authorization") Then
-                        headerValue = headers.GetValues("Authorization").FirstOrDefault().ToString()
+                        headerValue = headers.GetValues("Authorization").FirstOrDefault()
                     End If
                     If headerValue.StartsWith("Bearer ") Then headerValue = headerValue.Replace("Bearer ", "")
 
@@ -91,7 +91,7 @@ Namespace Security
                     Dim headers As HttpRequestHeaders = .Headers
                     Dim methodvalue = .Method.ToString
                     If headers.Contains("Authorization") Then
-                        headerValue = headers.GetValues("Authorization").FirstOrDefault().ToString()
+                        headerValue = headers.GetValues("Authorization").FirstOrDefault()
                     End If
                     If headerValue.StartsWith("Bearer ") Then headerValue = headerValue.Replace("Bearer ", "")
 
@@ -110,7 +110,7 @@ Namespace Security
 
         Public Overrides Sub OnAuthorization(actionContext As HttpActionContext)
             mStrTokenUserName = TryCast(actionContext.RequestContext.Principal?.Identity, ClaimsIdentity)?.FindFirst("user")?.Value
-            If (Not IsAuthorized(actionContext)) Then
+            If Not IsAuthorized(actionContext) Then
                 HandleUnauthorizedRequest(actionContext)
 
             Else
@@ -119,12 +119,12 @@ Namespace Security
                     Dim headers As HttpRequestHeaders = .Headers
                     Dim methodvalue = .Method.ToString
                     If headers.Contains("Authorization") Then
-                        headerValue = headers.GetValues("Authorization").FirstOrDefault().ToString()
+                        headerValue = headers.GetValues("Authorization").FirstOrDefault()
                     End If
                     If headerValue.StartsWith("Bearer ") Then headerValue = headerValue.Replace("Bearer ", "")
                     If mBolAuthorizationOverride Then headerValue = "DEBUG MODE"
                     AddCardexTokens(actionContext.Request.RequestUri.PathAndQuery, methodvalue, HttpStatusCode.Accepted, HttpStatusCode.Accepted.ToString, GetIpAddress.Trim, headerValue, 3)
-                    WriteAuthActivityLog(GetIpAddress() & " -- " & mStrTokenUserName & " -- " & CStr(.RequestUri.PathAndQuery) & " -- " & HttpStatusCode.Accepted & " -- " & HttpStatusCode.Accepted.ToString, 1, Nothing)
+                    WriteAuthActivityLog(GetIpAddress() & " -- " & mStrTokenUserName & " -- " & .RequestUri.PathAndQuery & " -- " & HttpStatusCode.Accepted & " -- " & HttpStatusCode.Accepted.ToString, 1, Nothing)
 
                 End With
             End If
@@ -159,7 +159,7 @@ Namespace Security
 
                     If symbol IsNot Nothing Then
                         strUserId = (From p As Claim In symbol.Claims
-                                    Where Equals(p.Type, "user")
+                                    Where p.Type = "user"
                                     Select p).FirstOrDefault()?.Value
                     End If
 
