@@ -151,14 +151,14 @@ Namespace Security
         Public Function ValidateUser(User As IPrincipal, request As HttpRequestMessage, strGUID As String, ip As String, Optional auth As Boolean = False) As UserValidation
             Dim vRet As New UserValidation
             Dim strUserId As String = String.Empty
-            Dim symbol As ClaimsIdentity = TryCast(User.Identity, ClaimsIdentity)
+            Dim identity As ClaimsIdentity = TryCast(User.Identity, ClaimsIdentity)
             Dim vData As New User_Data
 
             Try
-                If symbol.Claims.Count > 0 Then
+                If identity.Claims.Count > 0 Then
 
-                    If symbol IsNot Nothing Then
-                        strUserId = (From p As Claim In symbol.Claims
+                    If identity IsNot Nothing Then
+                        strUserId = (From p As Claim In identity.Claims
                                     Where p.Type = "user"
                                     Select p).FirstOrDefault()?.Value
                     End If
