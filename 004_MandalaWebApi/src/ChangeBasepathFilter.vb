@@ -19,8 +19,8 @@ Public Class ShowInSwaggerAttributeFilter
         For Each apiDescription As ApiDescription In filteredApis
             Dim path As String = "/" & apiDescription.RelativePathSansQueryString()
             If paths.Any(Function(p) p.Key = path) AndAlso Not swaggerDoc.paths.ContainsKey(path) Then
-                Dim itemToRemove = paths.FirstOrDefault(Function(p) p.Key = path)
-                swaggerDoc.paths.Add(itemToRemove)
+                Dim pathEntry = paths.FirstOrDefault(Function(p) p.Key = path)
+                swaggerDoc.paths.Add(pathEntry)
             End If
         Next
     End Sub
