@@ -21,8 +21,8 @@ Public Class FrmMain
 
         RunningSystem = "Tickets"
 
-        Dim MiResp1 As New String([String].Empty)
-        Dim MiResp2 As New String([String].Empty)
+        Dim MiResp1 As String = String.Empty
+        Dim MiResp2 As String = String.Empty
 
         '//Pone las variables en control default
         NUpDw.Value = 10
@@ -59,7 +59,7 @@ Public Class FrmMain
 
     Public Function List_task() As String
 
-        Dim MiResp As New String([String].Empty)
+        Dim MiResp As String = String.Empty
 
         Try
 
@@ -258,8 +258,8 @@ Public Class FrmMain
         mStrUriTickets = TxbUri.Text.Trim
         mStrTokenTickets = TxbToken.Text.Trim
 
-        Dim MiResp1 As New String([String].Empty)
-        Dim MiResp2 As New String([String].Empty)
+        Dim MiResp1 As String = String.Empty
+        Dim MiResp2 As String = String.Empty
 
         If SaveIniFile(mPathINIFile, False) Then
             MiResp1 = DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss") & " - " & "Datos grabados correctamente."
