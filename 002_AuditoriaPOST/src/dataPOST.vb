@@ -38,7 +38,6 @@ Module dataPOST
             ' Status is compared as text; any value other than "200" skips the POST.
             If outFile.status = "200" Then
 
-                Dim myAudit As New PdvOrders_Structures.auditoria
                 dataModel = JsonConvert.SerializeObject(outFile.audResponse)
 
                 If ReadIniFile(mPathINIFile, False) Then
@@ -60,8 +59,6 @@ Module dataPOST
                     ' Blocks until the response arrives; a send failure is raised as an exception
                     ' and handled by the Catch below.
                     objResponse = objClient.PostAsync(New Uri(mStrUriAuditoria), objContent).Result()
-                    Dim rtaStatus As String = objResponse.StatusCode
-                    Dim rtaStatusString As String = objResponse.StatusCode.ToString()
 
                     If objResponse.IsSuccessStatusCode Then
                         Dim mRtarq As String = objResponse.Headers.Location?.ToString()
@@ -88,7 +85,7 @@ Module dataPOST
 
         Catch ex As Exception
             ' Every failure ends here and is only logged, so the job still exits normally.
-            WriteActivityLog(MethodBase.GetCurrentMethod().Name.ToString(), VarsSubs.Targets.File, ex)
+            WriteActivityLog(MethodBase.GetCurrentMethod().Name, VarsSubs.Targets.File, ex)
         End Try
     End Sub
 

@@ -67,7 +67,7 @@ Public Class FrmMain
             Dim runningFolder As TaskFolder = ts.GetFolder("\")
             MiResp = "Datos de tarea programada: ( No se encuentra tarea programada )"
             For Each oTask As Microsoft.Win32.TaskScheduler.Task In runningFolder.Tasks
-                If oTask.Name.ToString() = taskName Then
+                If oTask.Name = taskName Then
                     MiResp = "Datos de tarea programada: ( " & oTask.Definition.Triggers(0).ToString & " )"
                     Exit For
                 End If
@@ -186,7 +186,7 @@ Public Class FrmMain
                 Try
                     File.WriteAllText(strFile, TicketsEnviar, Encoding.UTF8)
                 Catch ex As Exception
-                    WriteActivityLog(MethodBase.GetCurrentMethod().Name.ToString(), 2, ex)
+                    WriteActivityLog(MethodBase.GetCurrentMethod().Name, 2, ex)
                 End Try
 
                 Dim contentLength As Integer = TicketsEnviar.Length
@@ -217,12 +217,9 @@ Public Class FrmMain
 
                 Dim response = server.PostAsync(New Uri(mStrUriTickets), content).Result
 
-                Dim sts As String = CStr(response.StatusCode)
-                Dim txt As String = response.StatusCode.ToString
-
                 If response.IsSuccessStatusCode Then
                     Dim MisTickets2 As String = response.Content.ReadAsStringAsync.Result
-                    strResp = "POSTED " & strFile & ", " & contentLength.ToString & " bytes - " & MisTickets2.ToString
+                    strResp = "POSTED " & strFile & ", " & contentLength.ToString & " bytes - " & MisTickets2
                     WriteActivityLog(strResp, 0, Nothing)
                 Else
                     strResp = "Error POSTING file: " & strFile & " - " & response.StatusCode.ToString & " - " & response.RequestMessage.ToString
