@@ -63,11 +63,10 @@ Public Class FrmMain
 
         Try
 
-            Dim taskName As String = strNombreTarea
             Dim runningFolder As TaskFolder = ts.GetFolder("\")
             MiResp = "Datos de tarea programada: ( No se encuentra tarea programada )"
             For Each oTask As Microsoft.Win32.TaskScheduler.Task In runningFolder.Tasks
-                If oTask.Name = taskName Then
+                If oTask.Name = strNombreTarea Then
                     MiResp = "Datos de tarea programada: ( " & oTask.Definition.Triggers(0).ToString & " )"
                     Exit For
                 End If
@@ -89,8 +88,6 @@ Public Class FrmMain
 
             Dim intTaskMinutes As Integer = Convert.ToInt32(NUpDw.Value)
             taskStartTime = DateTime.Now.AddMinutes(intTaskMinutes)
-
-            Dim taskName As String = strNombreTarea
 
             '// Create a new task definition and assign properties
             Dim td As TaskDefinition = ts.NewTask()
@@ -121,7 +118,7 @@ Public Class FrmMain
             td.Principal.RunLevel = TaskRunLevel.Highest
 
             '//  Register the task in the root folder
-            ts.RootFolder.RegisterTaskDefinition(taskName, td)
+            ts.RootFolder.RegisterTaskDefinition(strNombreTarea, td)
 
         Catch ex As Exception
 
