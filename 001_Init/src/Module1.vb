@@ -35,7 +35,7 @@ Module Module1
         Catch ex As Exception
 
             ' Any failure is logged and returns False instead of throwing.
-            WriteActivityLog(MethodBase.GetCurrentMethod().Name, 2, ex)
+            WriteActivityLog(MethodBase.GetCurrentMethod().Name, VarsSubs.Targets.File, ex)
             Return False
 
         End Try

@@ -48,7 +48,7 @@ Public Class FrmMain
             MiResp2 = List_task()
 
         Else
-            WriteActivityLog("Error reading IniFile.", 2, Nothing)
+            WriteActivityLog("Error reading IniFile.", VarsSubs.Targets.File, Nothing)
             MsgBox("Error leyendo configuracion!.")
             Me.Close()
         End If
@@ -183,7 +183,7 @@ Public Class FrmMain
                 Try
                     File.WriteAllText(strFile, TicketsEnviar, Encoding.UTF8)
                 Catch ex As Exception
-                    WriteActivityLog(MethodBase.GetCurrentMethod().Name, 2, ex)
+                    WriteActivityLog(MethodBase.GetCurrentMethod().Name, VarsSubs.Targets.File, ex)
                 End Try
 
                 Dim contentLength As Integer = TicketsEnviar.Length
@@ -217,10 +217,10 @@ Public Class FrmMain
                 If response.IsSuccessStatusCode Then
                     Dim MisTickets2 As String = response.Content.ReadAsStringAsync.Result
                     strResp = "POSTED " & strFile & ", " & contentLength.ToString & " bytes - " & MisTickets2
-                    WriteActivityLog(strResp, 0, Nothing)
+                    WriteActivityLog(strResp, VarsSubs.Targets.Activity, Nothing)
                 Else
                     strResp = "Error POSTING file: " & strFile & " - " & response.StatusCode.ToString & " - " & response.RequestMessage.ToString
-                    WriteActivityLog(strResp, 2, Nothing)
+                    WriteActivityLog(strResp, VarsSubs.Targets.File, Nothing)
                 End If
 
                 response.Dispose()
@@ -228,12 +228,12 @@ Public Class FrmMain
 
             Catch ex As Exception
                 strResp = "Error: " & ex.Message
-                WriteActivityLog(strResp, 2, ex)
+                WriteActivityLog(strResp, VarsSubs.Targets.File, ex)
             End Try
 
         Else
             strResp = "Error Generating file: " & strFile & " - " & objResults.status & " - " & objResults.msg
-            WriteActivityLog(strResp, 2, Nothing)
+            WriteActivityLog(strResp, VarsSubs.Targets.File, Nothing)
         End If
 
         TxbTask.Text = strResp
