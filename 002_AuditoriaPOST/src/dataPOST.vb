@@ -25,11 +25,11 @@ Module dataPOST
             Dim NewAudit As New PdvAud()
             Dim Datein As String
 
-            ' Local clock time, despite the name; one day back gives the previous day's audit as
+            ' Local clock time; one day back gives the previous day's audit as
             ' an 8-digit yyyyMMdd string.
-            Dim utcDate = DateTime.Now
-            utcDate = utcDate.AddDays(-1)
-            Datein = utcDate.ToString("yyyyMMdd")
+            Dim auditDate = DateTime.Now
+            auditDate = auditDate.AddDays(-1)
+            Datein = auditDate.ToString("yyyyMMdd")
 
             Dim audit = NewAudit.GenerateAuditoria(Datein, True)
             Dim outFile As PdvOrders_Structures.auditoriaInternal = New PdvOrders_Structures.auditoriaInternal
